@@ -45,9 +45,10 @@ Public Class CertifierService
     End Sub
 
     Private Function Certify(data2 As String) As (Result As Boolean, Code As String, Description As String, ResponseData1 As String)
-        Dim document As New XmlDocument
+        Dim document As New XmlDocument, sent As String
         Try
-            document.LoadXml(Encoding.UTF8.GetString(Convert.FromBase64String(data2)))
+            sent = Encoding.UTF8.GetString(Convert.FromBase64String(data2))
+            document.LoadXml(sent)
         Catch ex As Exception When TypeOf ex Is XmlException OrElse TypeOf ex Is FormatException
             Return (False, "1001", "El documento no es un XML bien formado: " & ex.Message, "")
         End Try
@@ -64,7 +65,7 @@ Public Class CertifierService
         Dim hex = uuid.Replace("-", "")
         Dim serie = hex.Substring(0, 8), numero = Convert.ToUInt32(hex.Substring(8, 8), 16)
         Dim fecha = DateTime.Now.ToString("yyyy-MM-dd'T'HH:mm:ss.fffzzz")
-        document.Save(Path.Combine(folder, uuid & ".xml"))
+        File.WriteAllText(Path.Combine(folder, uuid & ".xml"), sent)
         Dim answer = "<?xml version=""1.0"" encoding=""UTF-8""?><dte:GTDocumento xmlns:dte=""http://www.sat.gob.gt/dte/fel/0.2.0"" Version=""0.1"">" &
             "<dte:SAT ClaseDocumento=""dte""><dte:DTE ID=""DatosCertificados""><dte:Certificacion>" &
             $"<dte:NumeroAutorizacion Serie=""{serie}"" Numero=""{numero}"">{uuid}</dte:NumeroAutorizacion>" &
