@@ -13,6 +13,9 @@ Public Class TdsServer
     Private ReadOnly listener As TcpListener
     Private ReadOnly store As Store
     Private ReadOnly database, user, password As String
+    ' SQL_Latin1_General_CP1_CI_AS: the server's collation and that of the CAMPO column.
+    Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, 0, &H34}
+    Private Const Unanswered = "The stand-in answers only SP_GET_FACTURAS_UN and UPDATEFEL."
 
     Public Sub New(port As Integer, store As Store, database As String, user As String, password As String)
         listener = New TcpListener(IPAddress.Loopback, port)
@@ -52,7 +55,7 @@ Public Class TdsServer
                             If refusal IsNot Nothing Then Send(stream, Fault(refusal.Value.Number, refusal.Value.Text, &HFD)) : Exit Do
                             Send(stream, LoginAck())
                         Case &H3 : Send(stream, Rpc(message))
-                        Case Else : Send(stream, Fault(2812, "The stand-in answers only SP_GET_FACTURAS_UN and UPDATEFEL.", &HFD))
+                        Case Else : Send(stream, Fault(2812, Unanswered, &HFD))
                     End Select
                 Loop
             Catch ex As IOException
@@ -106,7 +109,7 @@ Public Class TdsServer
     Private Function LoginAck() As Byte()
         Dim w As New Tokens
         w.EnvChange(1, w.BVarChar(database), {0})
-        w.EnvChange(7, {5, &H9, &H4, &HD0, 0, &H34}, {0})
+        w.EnvChange(7, New Byte() {5}.Concat(Collation).ToArray(), {0})
         Dim name = w.BVarChar("Stand-in")
         w.Write(CByte(&HAD)) : w.Write(CUShort(10 + name.Length)) : w.Write(CByte(1))
         w.Write(New Byte() {&H74, 0, 0, 4}) : w.Write(name) : w.Write(New Byte() {16, 0, 0, 0})
@@ -134,7 +137,7 @@ Public Class TdsServer
             Dim w As New Tokens
             If statement.Contains("SP_GET_FACTURAS_UN", StringComparison.OrdinalIgnoreCase) Then
                 Dim rows = store.Documents(CStr(values("@serie")), CStr(values("@numero")))
-                w.Write(New Byte() {&H81, 1, 0, 0, 0, 0, 0, 1, 0, &HE7, &HFF, &HFF, &H9, &H4, &HD0, 0, &H34})
+                w.Write(New Byte() {&H81, 1, 0, 0, 0, 0, 0, 1, 0, &HE7, &HFF, &HFF}) : w.Write(Collation)
                 w.Write(w.BVarChar("CAMPO"))
                 For Each campo In rows
                     Dim text = Encoding.Unicode.GetBytes(campo)
@@ -147,7 +150,7 @@ Public Class TdsServer
                 store.UpdateFel(values)
                 w.Done(&HFF, &H10, 1)
             Else
-                Return Fault(2812, "The stand-in answers only SP_GET_FACTURAS_UN and UPDATEFEL.", &HFE)
+                Return Fault(2812, Unanswered, &HFE)
             End If
             w.Write(CByte(&H79)) : w.Write(0)
             w.Done(&HFE, 0, 0)
