@@ -169,8 +169,8 @@ Public Class Form1
                         xml += "<ediFactura xmlns=""Schema-ediFactura"" xmlns:cfe=""http://www.sat.gob.gt/face2/ComplementoFacturaEspecial/0.1.0"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xsi:schemaLocation=""Schema-ediFactura https://www.documenta.com.gt/schemafel/NativoSchemav2.xsd"">"
                         xml += "<Version>2</Version>"
                         xml += "<Encabezado>"
-                        ' Values are inserted as they are, without escaping. They must not contain
-                        ' markup characters such as < or &.
+                        ' Codes and numbers are inserted as they are. Names, addresses, descriptions and
+                        ' notes are escaped, so they may contain markup characters such as < or &.
                         xml += "<TipoDocumento>" + item.Tipo + "</TipoDocumento>"
                         xml += "<FechaEmision>" + item.FechaHoraEmision + "</FechaEmision>"
                         xml += "<CodigoMoneda>" + item.CodigoMoneda + "</CodigoMoneda>"
@@ -192,12 +192,12 @@ Public Class Form1
                         xml += "</Emisor>"
                         xml += "<Comprador>"
                         xml += "<NITComprador>" + item.IDReceptor + "</NITComprador>"
-                        xml += "<NombreComprador>" + item.NombreReceptor + "</NombreComprador>"
+                        xml += "<NombreComprador>" + System.Security.SecurityElement.Escape(item.NombreReceptor) + "</NombreComprador>"
                         xml += "<DireccionComprador>"
-                        xml += "<Direccion>" + item.RDireccion + "</Direccion>"
+                        xml += "<Direccion>" + System.Security.SecurityElement.Escape(item.RDireccion) + "</Direccion>"
                         xml += "<CodigoPostal>" + item.RCodigoPostal + "</CodigoPostal>"
-                        xml += "<Municipio>" + item.RMunicipio + "</Municipio>"
-                        xml += "<Departamento>" + item.RDepartamento + "</Departamento>"
+                        xml += "<Municipio>" + System.Security.SecurityElement.Escape(item.RMunicipio) + "</Municipio>"
+                        xml += "<Departamento>" + System.Security.SecurityElement.Escape(item.RDepartamento) + "</Departamento>"
                         xml += "<Pais>" + item.RPais + "</Pais>"
                         xml += "</DireccionComprador> "
 
@@ -215,7 +215,7 @@ Public Class Form1
                                 xml += "<Categoria>" + detalle.BienOServicio + "</Categoria>"
                                 xml += "<Cantidad>" & detalle.Cantidad & "</Cantidad>"
                                 xml += "<UnidadMedida>" + detalle.UnidadMedida + "</UnidadMedida>"
-                                xml += "<Descripcion>" + detalle.Descripcion + "</Descripcion>"
+                                xml += "<Descripcion>" + System.Security.SecurityElement.Escape(detalle.Descripcion) + "</Descripcion>"
                                 xml += "<PrecioUnitario>" & detalle.PrecioUnitario & "</PrecioUnitario>"
                                 ' Precio fills both Monto and MontoDespuesDeDescuento, so
                                 ' Descuento is reported but not subtracted. TotalDeDescuento below
@@ -232,7 +232,7 @@ Public Class Form1
                                 xml += "<Categoria>" + detalle.BienOServicio + "</Categoria>"
                                 xml += "<Cantidad>" & detalle.Cantidad & "</Cantidad>"
                                 xml += "<UnidadMedida>" + detalle.UnidadMedida + "</UnidadMedida>"
-                                xml += "<Descripcion>" + detalle.Descripcion + "</Descripcion>"
+                                xml += "<Descripcion>" + System.Security.SecurityElement.Escape(detalle.Descripcion) + "</Descripcion>"
                                 xml += "<PrecioUnitario>" & detalle.PrecioUnitario & "</PrecioUnitario>"
                                 xml += "<Monto>" & detalle.Precio & "</Monto>"
                                 xml += "<Descuento>" & detalle.Descuento & "</Descuento>"
@@ -337,9 +337,9 @@ Public Class Form1
                                 xml += "<Complemento NombreComplemento=""Exportación"" URIComplemento=""http://www.sat.gob.gt/face2/ComplementoExportaciones/0.1.0"">"
                                 xml += "<cex:Exportacion xmlns:cex=""http://www.sat.gob.gt/face2/ComplementoExportaciones/0.1.0"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xsi:schemaLocation=""http://www.sat.gob.gt/face2/ComplementoExportaciones/0.1.0 file:/C:/Users/Usuario/Documents/PROYECTOS/FACE2/XSD/GT_Complemento_Exportaciones-0.1.0.xsd"" Version=""1"">"
 
-                                xml += "<cex:NombreConsignatarioODestinatario>" + FEXP.NombreConsignatarioODestinatario + "</cex:NombreConsignatarioODestinatario>"
+                                xml += "<cex:NombreConsignatarioODestinatario>" + System.Security.SecurityElement.Escape(FEXP.NombreConsignatarioODestinatario) + "</cex:NombreConsignatarioODestinatario>"
 
-                                xml += "<cex:DireccionConsignatarioODestinatario>" + FEXP.DireccionConsignatarioODestinatario + "</cex:DireccionConsignatarioODestinatario>"
+                                xml += "<cex:DireccionConsignatarioODestinatario>" + System.Security.SecurityElement.Escape(FEXP.DireccionConsignatarioODestinatario) + "</cex:DireccionConsignatarioODestinatario>"
 
                                 xml += "<cex:INCOTERM>" + FEXP.INCOTERM + "</cex:INCOTERM>"
 
@@ -356,7 +356,7 @@ Public Class Form1
 
                                 xml += "<Complementos>"
                                 xml += "<Complemento NombreComplemento=""ReferenciasNota"" URIComplemento=""http://www.sat.gob.gt/face2/ComplementoReferenciaNota/0.1.0"">"
-                                xml += "<cno:ReferenciasNota xmlns:cno=""http://www.sat.gob.gt/face2/ComplementoReferenciaNota/0.1.0"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xsi:schemaLocation=""http://www.sat.gob.gt/face2/ComplementoReferenciaNota/0.1.0 GT_Complemento_Referencia_Nota-0.1.0.xsd""  Version=""0"" FechaEmisionDocumentoOrigen=""" + NCND.FechaEmisionDocumentoOrigen + """ MotivoAjuste=""" + NCND.MotivoAjuste + """ NumeroAutorizacionDocumentoOrigen=""" + NCND.NumeroAutorizacionDocumentoOrigen + """/>"
+                                xml += "<cno:ReferenciasNota xmlns:cno=""http://www.sat.gob.gt/face2/ComplementoReferenciaNota/0.1.0"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xsi:schemaLocation=""http://www.sat.gob.gt/face2/ComplementoReferenciaNota/0.1.0 GT_Complemento_Referencia_Nota-0.1.0.xsd""  Version=""0"" FechaEmisionDocumentoOrigen=""" + NCND.FechaEmisionDocumentoOrigen + """ MotivoAjuste=""" + System.Security.SecurityElement.Escape(NCND.MotivoAjuste) + """ NumeroAutorizacionDocumentoOrigen=""" + NCND.NumeroAutorizacionDocumentoOrigen + """/>"
 
                                 xml += "</Complemento>"
                                 xml += "</Complementos>"
@@ -369,7 +369,7 @@ Public Class Form1
                         xml += "<EncabezadoAdicional>"
                         xml += "<NotasDePie>"
                         xml += "<IdInterno>" + item.DocInterno + "</IdInterno>"
-                        xml += "<Nota>" + item.Valor1 + "</Nota>"
+                        xml += "<Nota>" + System.Security.SecurityElement.Escape(item.Valor1) + "</Nota>"
                         xml += "</NotasDePie>"
                         xml += "</EncabezadoAdicional>"
                         xml += "</CamposAdionales>"

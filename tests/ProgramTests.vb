@@ -118,6 +118,23 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub MarkupCharactersInNamesAndDescriptionsReachTheCertifierAsTyped()
+        Assert.Equal(1, Send("X", "1", Sub(header)
+                                           header("NombreReceptor") = "Pérez & Hijos <S.A.>"
+                                           header("RDireccion") = "5a Av. ""A"" & 3a Calle"
+                                           header("Detalle")(0)("Descripcion") = "Cuaderno 3&4 <rayado>"
+                                           header("Valor1") = "Gracias & vuelva"
+                                           header("ComplementoNCND") = JsonNode.Parse("[{""FechaEmisionDocumentoOrigen"":""2026-12-01"",""MotivoAjuste"":""Precio \""A&B\"""",""NumeroAutorizacionDocumentoOrigen"":""ABC-1""}]")
+                                       End Sub))
+        Dim document = Kept("X", "1")
+        Assert.Equal("Pérez & Hijos <S.A.>", document.Descendants(E + "NombreComprador").Single().Value)
+        Assert.Equal("5a Av. ""A"" & 3a Calle", document.Descendants(E + "Direccion").Single().Value)
+        Assert.Equal("Cuaderno 3&4 <rayado>", document.Descendants(E + "Descripcion").First().Value)
+        Assert.Equal("Gracias & vuelva", document.Descendants(E + "Nota").Single().Value)
+        Assert.Equal("Precio ""A&B""", document.Descendants().Single(Function(x) x.Name.LocalName = "ReferenciasNota").Attribute("MotivoAjuste").Value)
+    End Sub
+
+    <Fact>
     Public Sub NabnDocumentCarriesNoTaxes()
         Assert.Equal(1, Send("N", "1", Sub(header) header("Tipo") = "NABN"))
         Dim document = Kept("N", "1")
