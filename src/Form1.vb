@@ -36,20 +36,17 @@ Public Class Form1
 
 
             Me.Hide()
-            Dim d As Integer = My.Application.CommandLineArgs.Item(0).ToString.Length
+            Dim largo As Integer = My.Application.CommandLineArgs.Item(0).Length
 
 
-            If d > 15 Then
+            If largo > 15 Then
 
-                Dim c As Integer = My.Application.CommandLineArgs.Item(0).ToString.Length
                 ' The first 35 characters of the argument are skipped and the rest must be the
                 ' docbeforeprint XML. An argument of 16 to 34 characters passes the length check
                 ' but makes Substring throw, which the outer handler turns into exit code 0. An
                 ' argument of exactly 35 characters leaves an empty string that LoadXml rejects.
-                Dim result As String = My.Application.CommandLineArgs.Item(0).Substring(35, c - 35)
-                Dim XMLStr As String = My.Application.CommandLineArgs.Item(0).ToString.ToString
-                Dim xmlco As String = result
-                Me.MyRead(xmlco)
+                Dim result As String = My.Application.CommandLineArgs.Item(0).Substring(35, largo - 35)
+                Me.MyRead(result)
                 Dim jsonstring As String
                 Try
 
@@ -103,7 +100,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString)
+            MessageBox.Show(ex.Message)
             System.Environment.Exit(0)
             Application.Exit()
         End Try
