@@ -147,18 +147,14 @@ Public Class Form1
         Dim estado As Boolean = False
         Dim xml As String
         Try
-            Dim NitEmisor As String
             Dim DocInterno As String
-            Dim TipoDoc As String
             If DatosFEL() Then
 
                 If modeloFactura.Encabezado.Count > 0 Then
 
                     For Each item As ModelEncaFacturaF In modeloFactura.Encabezado
 
-                        NitEmisor = item.NITEmisor
                         DocInterno = item.DocInterno
-                        TipoDoc = item.Tipo
                         ' xml starts as Nothing, which VB concatenation treats as empty. With
                         ' several Encabezado items, each one appends a full document including its
                         ' own declaration, and DocInterno keeps the last item's value.
@@ -412,9 +408,6 @@ Public Class Form1
                 ' Removing the dte: prefix lets the unqualified XPath below match. Any text in the
                 ' response that contains "dte:" is altered as well.
                 xmlDoc1.LoadXml(xmlString.Replace("dte:", ""))
-                Dim NumeroDoc As String = 1
-                Dim ListUid As New List(Of String)
-                Dim ListSerie As New List(Of String)
                 Dim uid As String = ""
                 ' This local serie hides the form field for the rest of the method. ActualizaJoin
                 ' still reads the field, so the point-of-sale series and number identify the row
@@ -425,16 +418,14 @@ Public Class Form1
                 ' With no Certificacion node, estado stays False and nothing is written to the
                 ' database.
                 For Each user As System.Xml.XmlNode In userNodes
-                    uid = user.SelectSingleNode("NumeroAutorizacion").InnerText
 
                     ' Attributes are taken by position, so the certifier's NumeroAutorizacion must
                     ' list the series first and the number second. Fecha holds that second
                     ' attribute and is stored as documentoFel.
-                    serie = user.SelectSingleNode("NumeroAutorizacion").Attributes.Item(0).Value.ToString
-                    Fecha = user.SelectSingleNode("NumeroAutorizacion").Attributes.Item(1).Value.ToString
+                    serie = user.SelectSingleNode("NumeroAutorizacion").Attributes.Item(0).Value
+                    Fecha = user.SelectSingleNode("NumeroAutorizacion").Attributes.Item(1).Value
                     uid = user.SelectSingleNode("NumeroAutorizacion").InnerText
-                    Dim FechaHoraCertificacion As String = ""
-                    FechaHoraCertificacion = user.SelectSingleNode("FechaHoraCertificacion").InnerText
+                    Dim FechaHoraCertificacion As String = user.SelectSingleNode("FechaHoraCertificacion").InnerText
                     ActualizaJoin(True, DocInterno, serie, Fecha, FechaHoraCertificacion, uid, "", "")
                     estado = True
                 Next
