@@ -409,24 +409,22 @@ Public Class Form1
                 ' response that contains "dte:" is altered as well.
                 xmlDoc1.LoadXml(xmlString.Replace("dte:", ""))
                 Dim uid As String = ""
-                ' This local serie hides the form field for the rest of the method. ActualizaJoin
-                ' still reads the field, so the point-of-sale series and number identify the row
-                ' to update.
-                Dim serie As String = ""
-                Dim Fecha As String = ""
-                Dim userNodes As System.Xml.XmlNodeList = xmlDoc1.SelectNodes("GTDocumento/SAT/DTE/Certificacion")
+                ' ActualizaJoin reads the form's serie and numero, so the point-of-sale series and
+                ' number identify the row to update.
+                Dim serieFel As String = ""
+                Dim documentoFel As String = ""
+                Dim certificaciones As System.Xml.XmlNodeList = xmlDoc1.SelectNodes("GTDocumento/SAT/DTE/Certificacion")
                 ' With no Certificacion node, estado stays False and nothing is written to the
                 ' database.
-                For Each user As System.Xml.XmlNode In userNodes
+                For Each certificacion As System.Xml.XmlNode In certificaciones
 
                     ' Attributes are taken by position, so the certifier's NumeroAutorizacion must
-                    ' list the series first and the number second. Fecha holds that second
-                    ' attribute and is stored as documentoFel.
-                    serie = user.SelectSingleNode("NumeroAutorizacion").Attributes.Item(0).Value
-                    Fecha = user.SelectSingleNode("NumeroAutorizacion").Attributes.Item(1).Value
-                    uid = user.SelectSingleNode("NumeroAutorizacion").InnerText
-                    Dim FechaHoraCertificacion As String = user.SelectSingleNode("FechaHoraCertificacion").InnerText
-                    ActualizaJoin(True, DocInterno, serie, Fecha, FechaHoraCertificacion, uid, "", "")
+                    ' list the series first and the number second.
+                    serieFel = certificacion.SelectSingleNode("NumeroAutorizacion").Attributes.Item(0).Value
+                    documentoFel = certificacion.SelectSingleNode("NumeroAutorizacion").Attributes.Item(1).Value
+                    uid = certificacion.SelectSingleNode("NumeroAutorizacion").InnerText
+                    Dim FechaHoraCertificacion As String = certificacion.SelectSingleNode("FechaHoraCertificacion").InnerText
+                    ActualizaJoin(True, DocInterno, serieFel, documentoFel, FechaHoraCertificacion, uid, "", "")
                     estado = True
                 Next
             Else
