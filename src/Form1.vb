@@ -377,7 +377,7 @@ Public Class Form1
             Dim bytes As Byte() = Encoding.UTF8.GetBytes(xml)
             ' If DatosFEL fails or Encabezado is empty, xml is still Nothing. GetBytes above then
             ' throws, and the outer handler records code -101.
-            Dim strB As String = System.Convert.ToBase64String(bytes)
+            Dim xmlBase64 As String = System.Convert.ToBase64String(bytes)
 
             Dim proxyXML As New G4SWS2017.FactWSFront
             proxyXML.Url = URWS
@@ -387,7 +387,7 @@ Public Class Form1
 
                 ' The payload is the UTF-8 document encoded in Base64. Requestor is passed in both
                 ' the first and the fifth position.
-                response = proxyXML.RequestTransaction(Requestor, Transaction, Country, Entity, Requestor, UserName, Data1, strB, Data3)
+                response = proxyXML.RequestTransaction(Requestor, Transaction, Country, Entity, Requestor, UserName, Data1, xmlBase64, Data3)
                 resultadoWS = response.Response.Result
             Catch ex As Exception
                 ' Any exception from the call, including a timeout or a SOAP fault, is recorded as
@@ -460,7 +460,7 @@ Public Class Form1
             Dim sqlCommand1 As SqlClient.SqlCommand = sqlConnection1.CreateCommand
             ' Quotes, commas, slashes, periods and @ are stripped, e.g. "NIT 123-4, no válido."
             ' becomes "NIT 123-4 no válido".
-            Dim descriptio As String = description.Replace("'", "").Replace("""", "").Replace(",", "").Replace("/", "").Replace(".", "").Replace("@", "")
+            Dim descripcion As String = description.Replace("'", "").Replace("""", "").Replace(",", "").Replace("/", "").Replace(".", "").Replace("@", "")
             sqlCommand1.CommandText = "EXEC [dbo].[UPDATEFEL] @serie, @numero, @serieFel, @documentoFel, @FechaHoraCertificacion, @uuid, @descripcion, @documento"
             sqlCommand1.Parameters.AddWithValue("@serie", serie)
             ' numero must parse as an integer, or this throws and the process exits with 0.
@@ -471,8 +471,8 @@ Public Class Form1
             sqlCommand1.Parameters.AddWithValue("@documentoFel", documentoFel)
             sqlCommand1.Parameters.AddWithValue("@FechaHoraCertificacion", FechaHoraCertificacion)
             sqlCommand1.Parameters.AddWithValue("@uuid", uuid)
-            sqlCommand1.Parameters.AddWithValue("@descripcion", descriptio)
-            sqlCommand1.Parameters.AddWithValue("@documento", serie.ToString() + numero.ToString)
+            sqlCommand1.Parameters.AddWithValue("@descripcion", descripcion)
+            sqlCommand1.Parameters.AddWithValue("@documento", serie + numero)
             sqlCommand1.ExecuteNonQuery()
 
             sqlConnection1.Close()
@@ -510,12 +510,12 @@ Public Class Form1
 
         Next
 
-        For Each less As XmlNode In lista1
-            codvendedor = less("codvendedor").InnerText
-            idtipodoc = less("idtipodoc").InnerText
-            serie = less("serie").InnerText
-            numero = less("numero").InnerText
-            n = less("n").InnerText
+        For Each factura As XmlNode In lista1
+            codvendedor = factura("codvendedor").InnerText
+            idtipodoc = factura("idtipodoc").InnerText
+            serie = factura("serie").InnerText
+            numero = factura("numero").InnerText
+            n = factura("n").InnerText
 
         Next
 
