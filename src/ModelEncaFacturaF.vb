@@ -29,7 +29,7 @@ Public Class ModelEncaFacturaF
     Public Property Tipo As String = ""
     Public Property AfiliacionIVA As String = ""
 
-    'Emisior
+    'Emisor
     Public Property CodigoEstablecimiento As String = ""
     Public Property NITEmisor As String = ""
     Public Property NombreComercial As String = ""
